@@ -166,7 +166,7 @@ Public Class Form1
         End Try
     End Function
 
-    Public Async Sub BaixaArquivoPortal(ByVal IdVersaoNomeArq As String, numeroVersaoWeb As String)
+    Public Async Function BaixaArquivoPortal(ByVal IdVersaoNomeArq As String, numeroVersaoWeb As String) As Task
         Dim vetor1 As String()
         vetor1 = IdVersaoNomeArq.Split("#")
         Dim vetor2 As String()
@@ -196,7 +196,7 @@ Public Class Form1
             Aviso.Items.Add("Erro ao atualizar sistema.")
         End If
 
-    End Sub
+    End Function
 
     Public Async Function EnviaWsAsync(ByVal licenca As String, ByVal idEmpresa As String, ByVal nomeServico As String, ByVal conteudo As String) As Task(Of String)
         Dim retornoWS As String
@@ -291,7 +291,7 @@ Public Class Form1
                         WriteINI("Splash_SPW", "Reinicializacao_Necessaria", "Sim", caminhoConfigLocal)
                         Aviso.Items.Add("Sistema iniciando a atualização.")
                         IdVersaoNomeArq = Await EnviaWsAsync(numeroLicenca, numeroEmpresa, "RETORNA_LISTA_ARQUIVOS_SISTEMA", vetorVersao(0) & "|" & vetorVersao(3))
-                        BaixaArquivoPortal(GetTagXml("DS_RETORNO", IdVersaoNomeArq), vetorVersao(3))
+                        Await BaixaArquivoPortal(GetTagXml("DS_RETORNO", IdVersaoNomeArq), vetorVersao(3))
                     End If
                 End If
             End If
