@@ -8,6 +8,7 @@ Public Class Form1Tests
     Const Raiz As String = "/SPW/"
     Shared ReadOnly Lancamentos As String = Path.Combine(Path.GetTempPath(), "lancamentos-spw")
     Shared ReadOnly Portal As Thread = IniciarPortal()
+    Shared ReadOnly Janela As Control = IniciarJanela()
 
     Private Shared Function IniciarPortal() As Thread
         Directory.CreateDirectory(Path.Combine(Lancamentos, "5"))
@@ -26,15 +27,49 @@ Public Class Form1Tests
         If empresa Then File.WriteAllText(Raiz & "Arquivos/Cadastros/Empresa.xml", "<EMPRESA><ID_EMPRESA>7</ID_EMPRESA></EMPRESA>")
     End Sub
 
+    ' One UI thread for every form, as in the program: Mono marshals awaits to the first one.
+    Private Shared Function IniciarJanela() As Control
+        Dim c As Control = Nothing
+        Dim pronta As New ManualResetEventSlim()
+        Dim t As New Thread(Sub()
+                                c = New Control()
+                                c.CreateControl()
+                                pronta.Set()
+                                Application.Run()
+                            End Sub) With {.IsBackground = True}
+        t.Start()
+        pronta.Wait()
+        Return c
+    End Function
+
+    Private Shared Function NaJanela(Of T)(acao As Func(Of T)) As T
+        Return CType(Janela.Invoke(acao), T)
+    End Function
+
+    ' Shows the form with its timer stopped: only its load runs.
+    Private Shared Function Abrir() As Form1
+        Return NaJanela(Function()
+                            Dim f As New Form1()
+                            f.TimerSplash.Stop()
+                            f.Show()
+                            Return f
+                        End Function)
+    End Function
+
+    Private Shared Sub Fechar(f As Form1)
+        Janela.Invoke(New MethodInvoker(AddressOf f.Dispose))
+    End Sub
+
     ' Shows the form and lets its timer run, until the form closes itself.
     Private Shared Function Executar() As Form1
-        Dim f As Form1 = Nothing
-        Dim t As New Thread(Sub()
-                                f = New Form1()
-                                Application.Run(f)
-                            End Sub)
-        t.Start()
-        Assert.True(t.Join(60000), "the splash did not close")
+        Dim fechou As New ManualResetEventSlim()
+        Dim f = NaJanela(Function()
+                             Dim nova As New Form1()
+                             AddHandler nova.Disposed, Sub() fechou.Set()
+                             nova.Show()
+                             Return nova
+                         End Function)
+        Assert.True(fechou.Wait(60000), "the splash did not close")
         Return f
     End Function
 
@@ -49,11 +84,10 @@ Public Class Form1Tests
     <Fact>
     Public Sub J1_Load_ReadsLicenceAndSetsUsarServico()
         Preparar()
-        Using f As New Form1()
-            f.Show()
-            Assert.Equal("12345", f.numeroLicenca)
-            Assert.Equal("Sim", Config(f, "Usar_Servico"))
-        End Using
+        Dim f = Abrir()
+        Assert.Equal("12345", f.numeroLicenca)
+        Assert.Equal("Sim", Config(f, "Usar_Servico"))
+        Fechar(f)
     End Sub
 
     <Fact>
@@ -91,13 +125,11 @@ Public Class Form1Tests
     <Fact>
     Public Sub J5_EnviaWs_ReturnsNewestVersion()
         Preparar()
-        Using f As New Form1()
-            f.Show()
-            SynchronizationContext.SetSynchronizationContext(Nothing)
-            Dim resposta = f.EnviaWsAsync("12345", "7", "RETORNA_VERSAO_ATUAL_SISTEMA", "FENDETEC_SUPERMERCADO").Result
-            Assert.Equal("0", f.GetTagXml("CD_RETORNO", resposta))
-            Assert.Equal("5", f.GetTagXml("DS_RETORNO", resposta).Split("|"c)(3))
-        End Using
+        Dim f = Abrir()
+        Dim resposta = NaJanela(Function() f.EnviaWsAsync("12345", "7", "RETORNA_VERSAO_ATUAL_SISTEMA", "FENDETEC_SUPERMERCADO")).Result
+        Assert.Equal("0", f.GetTagXml("CD_RETORNO", resposta))
+        Assert.Equal("5", f.GetTagXml("DS_RETORNO", resposta).Split("|"c)(3))
+        Fechar(f)
     End Sub
 
     <Fact>
@@ -115,13 +147,11 @@ Public Class Form1Tests
     <Fact>
     Public Sub J6_BaixaArquivo_RefusedFile_ShowsError()
         Preparar()
-        Using f As New Form1()
-            f.Show()
-            SynchronizationContext.SetSynchronizationContext(Nothing)
-            f.BaixaArquivoPortal("999|1", "9").Wait()
-            Assert.Contains("Erro ao atualizar sistema.", f.Aviso.Items.Cast(Of String)())
-            Assert.Equal("1", f.ReadINI("C:\SPW\Arquivos\SPW.INI", "001", "6", ""))
-        End Using
+        Dim f = Abrir()
+        NaJanela(Function() f.BaixaArquivoPortal("999|1", "9")).Wait()
+        Assert.Contains("Erro ao atualizar sistema.", f.Aviso.Items.Cast(Of String)())
+        Assert.Equal("1", f.ReadINI("C:\SPW\Arquivos\SPW.INI", "001", "6", ""))
+        Fechar(f)
     End Sub
 
     <Fact>
