@@ -22,23 +22,24 @@ Public Class Form1
     Public Shared Function DescompactarArqGZip(ByVal ArquivoOrigem As String, ByVal ArquivoDestino As String) As Boolean
         Try
 
-            Dim Arquivo As New System.IO.FileStream(ArquivoOrigem, IO.FileMode.Open, IO.FileAccess.Read)
-            Dim SaidaCompresso As New System.IO.FileStream(ArquivoDestino, IO.FileMode.Create, IO.FileAccess.Write)
-            Dim ClasseCompressao As New System.IO.Compression.GZipStream(CType(Arquivo, System.IO.Stream),
-                                            System.IO.Compression.CompressionMode.Decompress, True)
-            Dim buffer As Byte() = New Byte(4096) {}
-            Dim leitura As Integer
+            Using Arquivo As New System.IO.FileStream(ArquivoOrigem, IO.FileMode.Open, IO.FileAccess.Read),
+                    SaidaCompresso As New System.IO.FileStream(ArquivoDestino, IO.FileMode.Create, IO.FileAccess.Write),
+                    ClasseCompressao As New System.IO.Compression.GZipStream(CType(Arquivo, System.IO.Stream),
+                                                System.IO.Compression.CompressionMode.Decompress, True)
+                Dim buffer As Byte() = New Byte(4096) {}
+                Dim leitura As Integer
 
-            Do
-                leitura = ClasseCompressao.Read(buffer, 0, 4096)
-                If leitura = 0 Then Exit Do
-                SaidaCompresso.Write(buffer, 0, leitura)
-            Loop
+                Do
+                    leitura = ClasseCompressao.Read(buffer, 0, 4096)
+                    If leitura = 0 Then Exit Do
+                    SaidaCompresso.Write(buffer, 0, leitura)
+                Loop
 
-            'finaliza os objetos
-            Arquivo.Close()
-            ClasseCompressao.Close()
-            SaidaCompresso.Close()
+                'finaliza os objetos
+                Arquivo.Close()
+                ClasseCompressao.Close()
+                SaidaCompresso.Close()
+            End Using
             Return True
         Catch ex As Exception
             Throw ex
@@ -133,11 +134,11 @@ Public Class Form1
         Try
 
             Dim tmp As String = Xml
-            tmp = Replace(tmp, "&amp;", "&")
             tmp = Replace(tmp, "&lt;", "<")
             tmp = Replace(tmp, "&gt;", ">")
             tmp = Replace(tmp, "&quot;", """")
             tmp = Replace(tmp, "&#39;", "'")
+            tmp = Replace(tmp, "&amp;", "&")
             Return tmp
         Catch ex As Exception
             Throw New Exception(ex.Message)
@@ -183,6 +184,9 @@ Public Class Form1
         If File.Exists(caminhoArquivo & "SPW" & ".exe") Then
             File.Delete(caminhoArquivo & "SPW" & ".exe")
         End If
+        If File.Exists(caminhoArquivo & vetor2(0) & ".Conv") Then
+            File.Delete(caminhoArquivo & vetor2(0) & ".Conv")
+        End If
         If statusArq Then
             ZipFile.ExtractToDirectory(caminhoArquivo & "SPW" & ".zip", caminhoArquivo)
             If File.Exists(caminhoArquivo & "SPW" & ".zip") Then
@@ -190,8 +194,9 @@ Public Class Form1
 
             End If
             RenomearArquivo(caminhoArquivo & vetor2(0) & ".Conv", caminhoArquivo & "SPW" & ".exe")
-
-            WriteINI("001", "6", numeroVersaoWeb, Caminho_Arquivo_Ini)
+            If File.Exists(caminhoArquivo & "SPW" & ".exe") Then
+                WriteINI("001", "6", numeroVersaoWeb, Caminho_Arquivo_Ini)
+            End If
         Else
             Aviso.Items.Add("Erro ao atualizar sistema.")
         End If
@@ -200,6 +205,7 @@ Public Class Form1
 
     Public Async Function EnviaWsAsync(ByVal licenca As String, ByVal idEmpresa As String, ByVal nomeServico As String, ByVal conteudo As String) As Task(Of String)
         Dim retornoWS As String
+        Dim myChannelFactory As ErpWsService.ErpWsClient = Nothing
         Try
             Dim edpoint As String
 
@@ -212,12 +218,14 @@ Public Class Form1
             End If
 
             Dim myEndpointAddress As New EndpointAddress(edpoint)
-            Dim myChannelFactory As New ErpWsService.ErpWsClient(myBasicHttpBinding, myEndpointAddress)
+            myChannelFactory = New ErpWsService.ErpWsClient(myBasicHttpBinding, myEndpointAddress)
             myChannelFactory.InnerChannel.OperationTimeout = New TimeSpan(0, 10, 0) '10 minutos
             Dim enviarecebeDadosResponse As ErpWsService.EnviaRecebeDadosResponse = Await myChannelFactory.EnviaRecebeDadosAsync(licenca, idEmpresa, nomeServico, conteudo).ConfigureAwait(True)
             retornoWS = ParseStringXml(enviarecebeDadosResponse.Body.[return])
+            myChannelFactory.Close()
 
         Catch ex As Exception
+            If myChannelFactory IsNot Nothing Then myChannelFactory.Abort()
         End Try
         Return retornoWS
     End Function
