@@ -82,7 +82,7 @@ Public Class Form1Tests
     End Function
 
     <Fact>
-    Public Sub J1_Load_ReadsLicenceAndSetsUsarServico()
+    Public Sub Load_ReadsLicenceAndSetsUsarServico()
         Preparar()
         Dim f = Abrir()
         Assert.Equal("12345", f.numeroLicenca)
@@ -91,7 +91,7 @@ Public Class Form1Tests
     End Sub
 
     <Fact>
-    Public Sub J2_Tick_EndsRunningSPW()
+    Public Sub Tick_EndsRunningSPW()
         Preparar(empresa:=False)
         Dim pasta = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "spw-processo")).FullName
         File.Copy("/bin/sleep", Path.Combine(pasta, "SPW"), True)
@@ -101,7 +101,7 @@ Public Class Form1Tests
     End Sub
 
     <Fact>
-    Public Sub J3_Tick_InstallsWaitingUpdate()
+    Public Sub Tick_InstallsWaitingUpdate()
         Preparar()
         Directory.CreateDirectory(Raiz & "Executaveis")
         File.Move(Raiz & "SPW.exe", Raiz & "Executaveis/SPW.exe")
@@ -114,7 +114,7 @@ Public Class Form1Tests
     End Sub
 
     <Fact>
-    Public Sub J4_Tick_NoLicence_CallsNoPortal()
+    Public Sub Tick_NoLicence_CallsNoPortal()
         Preparar(licenca:="")
         Dim f = Executar()
         Assert.Equal("7", f.numeroEmpresa)
@@ -123,7 +123,7 @@ Public Class Form1Tests
     End Sub
 
     <Fact>
-    Public Sub J5_EnviaWs_ReturnsNewestVersion()
+    Public Sub EnviaWs_ReturnsNewestVersion()
         Preparar()
         Dim f = Abrir()
         Dim resposta = NaJanela(Function() f.EnviaWsAsync("12345", "7", "RETORNA_VERSAO_ATUAL_SISTEMA", "FENDETEC_SUPERMERCADO")).Result
@@ -133,7 +133,7 @@ Public Class Form1Tests
     End Sub
 
     <Fact>
-    Public Sub J6_Tick_DownloadsNewerVersion()
+    Public Sub Tick_DownloadsNewerVersion()
         Preparar()
         Dim f = Executar()
         Assert.Contains("Verificando se há atualizações no sistema", f.Aviso.Items.Cast(Of String)())
@@ -145,7 +145,7 @@ Public Class Form1Tests
     End Sub
 
     <Fact>
-    Public Sub J6_BaixaArquivo_RefusedFile_ShowsError()
+    Public Sub BaixaArquivo_RefusedFile_ShowsError()
         Preparar()
         Dim f = Abrir()
         NaJanela(Function() f.BaixaArquivoPortal("999|1", "9")).Wait()
@@ -155,7 +155,7 @@ Public Class Form1Tests
     End Sub
 
     <Fact>
-    Public Sub J7_Tick_NoCompany_StartsSPW()
+    Public Sub Tick_NoCompany_StartsSPW()
         Preparar(empresa:=False)
         Dim f = Executar()
         Assert.True(Iniciado())
@@ -164,7 +164,7 @@ Public Class Form1Tests
     End Sub
 
     <Fact>
-    Public Sub J8_Arquivos_Base64GZipAndText()
+    Public Sub Arquivos_Base64GZipAndText()
         Dim pasta = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "spw-arquivos")).FullName
         Dim memoria As New MemoryStream()
         Using gz As New Compression.GZipStream(memoria, Compression.CompressionMode.Compress)
@@ -179,7 +179,7 @@ Public Class Form1Tests
     End Sub
 
     <Fact>
-    Public Sub J8_Xml_DecodesEntitiesAndFindsTags()
+    Public Sub Xml_DecodesEntitiesAndFindsTags()
         Dim arquivo = Path.GetTempFileName()
         File.WriteAllText(arquivo, "&lt;ID_EMPRESA&gt;7 &amp; &quot;8&quot;&lt;/ID_EMPRESA&gt;")
         Using f As New Form1()
@@ -190,7 +190,7 @@ Public Class Form1Tests
     End Sub
 
     <Fact>
-    Public Sub J8_Ini_DefaultsAndReplacesInPlace()
+    Public Sub Ini_DefaultsAndReplacesInPlace()
         Dim arquivo = Path.GetTempFileName()
         File.WriteAllText(arquivo, "[001]" & vbLf & "4 = a" & vbLf & "6=1" & vbLf & "[003]" & vbLf & "6=x" & vbLf)
         Using f As New Form1()
