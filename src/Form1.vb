@@ -152,10 +152,10 @@ Public Class Form1
             Dim PosicaoIniTag As Long = InStr(Texto, "<" & tag & ">")
             Dim PosicaoFimTag As Long = InStr(Texto, "</" & tag & ">")
             If PosicaoIniTag > 0 And PosicaoFimTag > 0 Then
-                Dim InicoOpening As Long = PosicaoIniTag + Len(tag) + 2
-                Dim TamanhoValor As Long = PosicaoFimTag - InicoOpening
-                If InicoOpening >= 0 And TamanhoValor >= 0 Then
-                    Return Mid(Texto, InicoOpening, TamanhoValor)
+                Dim InicioValor As Long = PosicaoIniTag + Len(tag) + 2
+                Dim TamanhoValor As Long = PosicaoFimTag - InicioValor
+                If InicioValor >= 0 And TamanhoValor >= 0 Then
+                    Return Mid(Texto, InicioValor, TamanhoValor)
                 Else
                     Return String.Empty
                 End If
@@ -168,11 +168,11 @@ Public Class Form1
     End Function
 
     Public Async Function BaixaArquivoPortal(ByVal IdVersaoNomeArq As String, numeroVersaoWeb As String) As Task
-        Dim vetor1 As String()
-        vetor1 = IdVersaoNomeArq.Split("#")
-        Dim vetor2 As String()
-        vetor2 = vetor1(0).Split("|")
-        Dim respostaBuscaArq As String = Await EnviaWsAsync(numeroLicenca, numeroEmpresa, "RETORNA_ARQUIVO_SISTEMA", vetor2(0))
+        Dim listaArquivos As String()
+        listaArquivos = IdVersaoNomeArq.Split("#")
+        Dim camposArquivo As String()
+        camposArquivo = listaArquivos(0).Split("|")
+        Dim respostaBuscaArq As String = Await EnviaWsAsync(numeroLicenca, numeroEmpresa, "RETORNA_ARQUIVO_SISTEMA", camposArquivo(0))
         If Not Directory.Exists(caminhoArquivo) Then
             Directory.CreateDirectory(caminhoArquivo)
         End If
@@ -184,8 +184,8 @@ Public Class Form1
         If File.Exists(caminhoArquivo & "SPW" & ".exe") Then
             File.Delete(caminhoArquivo & "SPW" & ".exe")
         End If
-        If File.Exists(caminhoArquivo & vetor2(0) & ".Conv") Then
-            File.Delete(caminhoArquivo & vetor2(0) & ".Conv")
+        If File.Exists(caminhoArquivo & camposArquivo(0) & ".Conv") Then
+            File.Delete(caminhoArquivo & camposArquivo(0) & ".Conv")
         End If
         If statusArq Then
             ZipFile.ExtractToDirectory(caminhoArquivo & "SPW" & ".zip", caminhoArquivo)
@@ -193,7 +193,7 @@ Public Class Form1
                 File.Delete(caminhoArquivo & "SPW" & ".zip")
 
             End If
-            RenomearArquivo(caminhoArquivo & vetor2(0) & ".Conv", caminhoArquivo & "SPW" & ".exe")
+            RenomearArquivo(caminhoArquivo & camposArquivo(0) & ".Conv", caminhoArquivo & "SPW" & ".exe")
             If File.Exists(caminhoArquivo & "SPW" & ".exe") Then
                 WriteINI("001", "6", numeroVersaoWeb, Caminho_Arquivo_Ini)
             End If
@@ -205,27 +205,27 @@ Public Class Form1
 
     Public Async Function EnviaWsAsync(ByVal licenca As String, ByVal idEmpresa As String, ByVal nomeServico As String, ByVal conteudo As String) As Task(Of String)
         Dim retornoWS As String
-        Dim myChannelFactory As ErpWsService.ErpWsClient = Nothing
+        Dim myClient As ErpWsService.ErpWsClient = Nothing
         Try
-            Dim edpoint As String
+            Dim endpoint As String
 
             Dim myBasicHttpBinding As New BasicHttpBinding()
             myBasicHttpBinding.MaxReceivedMessageSize = 2147483647
             If ReadINI(Caminho_Arquivo_Ini, "001", "4", "") <> "" Then
-                edpoint = ReadINI(Caminho_Arquivo_Ini, "001", "4", "")
+                endpoint = ReadINI(Caminho_Arquivo_Ini, "001", "4", "")
             Else
-                edpoint = "http://erpserver.example:8087/ERP_WEB/ErpWsService/ErpWs?wsdl"
+                endpoint = "http://erpserver.example:8087/ERP_WEB/ErpWsService/ErpWs?wsdl"
             End If
 
-            Dim myEndpointAddress As New EndpointAddress(edpoint)
-            myChannelFactory = New ErpWsService.ErpWsClient(myBasicHttpBinding, myEndpointAddress)
-            myChannelFactory.InnerChannel.OperationTimeout = New TimeSpan(0, 10, 0) '10 minutos
-            Dim enviarecebeDadosResponse As ErpWsService.EnviaRecebeDadosResponse = Await myChannelFactory.EnviaRecebeDadosAsync(licenca, idEmpresa, nomeServico, conteudo).ConfigureAwait(True)
+            Dim myEndpointAddress As New EndpointAddress(endpoint)
+            myClient = New ErpWsService.ErpWsClient(myBasicHttpBinding, myEndpointAddress)
+            myClient.InnerChannel.OperationTimeout = New TimeSpan(0, 10, 0) '10 minutos
+            Dim enviarecebeDadosResponse As ErpWsService.EnviaRecebeDadosResponse = Await myClient.EnviaRecebeDadosAsync(licenca, idEmpresa, nomeServico, conteudo).ConfigureAwait(True)
             retornoWS = ParseStringXml(enviarecebeDadosResponse.Body.[return])
-            myChannelFactory.Close()
+            myClient.Close()
 
         Catch ex As Exception
-            If myChannelFactory IsNot Nothing Then myChannelFactory.Abort()
+            If myClient IsNot Nothing Then myClient.Abort()
         End Try
         Return retornoWS
     End Function
