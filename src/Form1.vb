@@ -24,7 +24,7 @@ Public Class Form1
 
             Using Arquivo As New System.IO.FileStream(ArquivoOrigem, IO.FileMode.Open, IO.FileAccess.Read),
                     SaidaCompresso As New System.IO.FileStream(ArquivoDestino, IO.FileMode.Create, IO.FileAccess.Write),
-                    ClasseCompressao As New System.IO.Compression.GZipStream(CType(Arquivo, System.IO.Stream),
+                    ClasseCompressao As New System.IO.Compression.GZipStream(Arquivo,
                                                 System.IO.Compression.CompressionMode.Decompress, True)
                 Dim buffer As Byte() = New Byte(4096) {}
                 Dim leitura As Integer
@@ -117,10 +117,9 @@ Public Class Form1
 
     Public Function ReadINI(ByVal file_name As String, ByVal section_name As String, ByVal key_name As String, ByVal default_value As String) As String
         Dim key_value As New System.Text.StringBuilder(1000000)
-        Dim ret_len As Integer
 
         Try
-            ret_len = GetPrivateProfileString(section_name,
+            GetPrivateProfileString(section_name,
                 key_name, default_value, key_value,
                 1000000, file_name)
             Return key_value.ToString
@@ -181,20 +180,20 @@ Public Class Form1
             statusArq = StringBase64ToFile(GetTagXml("DS_RETORNO", respostaBuscaArq), caminhoArquivo & "SPW.zip") ' Salva o arquivo na pasta
 
         End If
-        If File.Exists(caminhoArquivo & "SPW" & ".exe") Then
-            File.Delete(caminhoArquivo & "SPW" & ".exe")
+        If File.Exists(caminhoArquivo & "SPW.exe") Then
+            File.Delete(caminhoArquivo & "SPW.exe")
         End If
         If File.Exists(caminhoArquivo & camposArquivo(0) & ".Conv") Then
             File.Delete(caminhoArquivo & camposArquivo(0) & ".Conv")
         End If
         If statusArq Then
-            ZipFile.ExtractToDirectory(caminhoArquivo & "SPW" & ".zip", caminhoArquivo)
-            If File.Exists(caminhoArquivo & "SPW" & ".zip") Then
-                File.Delete(caminhoArquivo & "SPW" & ".zip")
+            ZipFile.ExtractToDirectory(caminhoArquivo & "SPW.zip", caminhoArquivo)
+            If File.Exists(caminhoArquivo & "SPW.zip") Then
+                File.Delete(caminhoArquivo & "SPW.zip")
 
             End If
-            RenomearArquivo(caminhoArquivo & camposArquivo(0) & ".Conv", caminhoArquivo & "SPW" & ".exe")
-            If File.Exists(caminhoArquivo & "SPW" & ".exe") Then
+            RenomearArquivo(caminhoArquivo & camposArquivo(0) & ".Conv", caminhoArquivo & "SPW.exe")
+            If File.Exists(caminhoArquivo & "SPW.exe") Then
                 WriteINI("001", "6", numeroVersaoWeb, Caminho_Arquivo_Ini)
             End If
         Else
@@ -210,7 +209,7 @@ Public Class Form1
             Dim endpoint As String
 
             Dim myBasicHttpBinding As New BasicHttpBinding()
-            myBasicHttpBinding.MaxReceivedMessageSize = 2147483647
+            myBasicHttpBinding.MaxReceivedMessageSize = Integer.MaxValue
             If ReadINI(Caminho_Arquivo_Ini, "001", "4", "") <> "" Then
                 endpoint = ReadINI(Caminho_Arquivo_Ini, "001", "4", "")
             Else
