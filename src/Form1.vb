@@ -34,11 +34,6 @@ Public Class Form1
                     If leitura = 0 Then Exit Do
                     SaidaCompresso.Write(buffer, 0, leitura)
                 Loop
-
-                'finaliza os objetos
-                Arquivo.Close()
-                ClasseCompressao.Close()
-                SaidaCompresso.Close()
             End Using
             Return True
         Catch ex As Exception
