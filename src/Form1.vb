@@ -23,7 +23,7 @@ Public Class Form1
         Try
 
             Using Arquivo As New System.IO.FileStream(ArquivoOrigem, IO.FileMode.Open, IO.FileAccess.Read),
-                    SaidaCompresso As New System.IO.FileStream(ArquivoDestino, IO.FileMode.Create, IO.FileAccess.Write),
+                    SaidaDescompactada As New System.IO.FileStream(ArquivoDestino, IO.FileMode.Create, IO.FileAccess.Write),
                     ClasseCompressao As New System.IO.Compression.GZipStream(Arquivo,
                                                 System.IO.Compression.CompressionMode.Decompress, True)
                 Dim buffer As Byte() = New Byte(4096) {}
@@ -32,7 +32,7 @@ Public Class Form1
                 Do
                     leitura = ClasseCompressao.Read(buffer, 0, 4096)
                     If leitura = 0 Then Exit Do
-                    SaidaCompresso.Write(buffer, 0, leitura)
+                    SaidaDescompactada.Write(buffer, 0, leitura)
                 Loop
             End Using
             Return True
