@@ -116,7 +116,7 @@ Public Class Form1
         Try
             GetPrivateProfileString(section_name,
                 key_name, default_value, key_value,
-                1000000, file_name)
+                key_value.Capacity, file_name)
             Return key_value.ToString
 
         Catch ex As Exception
