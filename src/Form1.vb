@@ -280,7 +280,7 @@ Public Class Form1
             Dim respostaVerificaVersao As String = Await EnviaWsAsync(numeroLicenca, numeroEmpresa, "RETORNA_VERSAO_ATUAL_SISTEMA", "FENDETEC_SUPERMERCADO")
 
             If GetTagXml("DS_RETORNO", respostaVerificaVersao) <> "" Then
-                Dim IdVersaoNomeArq As String
+                Dim respostaListaArquivos As String
                 Dim vetorVersao As String()
                 vetorVersao = GetTagXml("DS_RETORNO", respostaVerificaVersao).Split("|")
                 Dim versaoAtual As String
@@ -292,8 +292,8 @@ Public Class Form1
                     If CDbl(vetorVersao(3)) > CDbl(versaoAtual) Then
                         WriteINI("Splash_SPW", "Reinicializacao_Necessaria", "Sim", caminhoConfigLocal)
                         Aviso.Items.Add("Sistema iniciando a atualização.")
-                        IdVersaoNomeArq = Await EnviaWsAsync(numeroLicenca, numeroEmpresa, "RETORNA_LISTA_ARQUIVOS_SISTEMA", vetorVersao(0) & "|" & vetorVersao(3))
-                        Await BaixaArquivoPortal(GetTagXml("DS_RETORNO", IdVersaoNomeArq), vetorVersao(3))
+                        respostaListaArquivos = Await EnviaWsAsync(numeroLicenca, numeroEmpresa, "RETORNA_LISTA_ARQUIVOS_SISTEMA", vetorVersao(0) & "|" & vetorVersao(3))
+                        Await BaixaArquivoPortal(GetTagXml("DS_RETORNO", respostaListaArquivos), vetorVersao(3))
                     End If
                 End If
             End If
